@@ -5,7 +5,7 @@
 # Usage: patch-server.sh start FOLDER | stop
 set -eu
 name=patch-server.example
-state=${PATCH_SERVER_STATE:-/tmp/patch-server}
+state=/tmp/patch-server
 conf=$state/nginx.conf
 trusted=/usr/local/share/ca-certificates/patch-server-stand-in.crt
 
