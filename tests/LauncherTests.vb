@@ -66,14 +66,17 @@ Public Class LauncherTests
     <Fact>
     Public Sub StartsWithoutDownloadWhenUpToDate()
         Dim folder = PatchServer.NewFolder()
-        For Each name In {"version.txt", "BBSOxygen.exe"}
+        Dim names = {"version.txt", "BBSOxygen.exe"}
+        Dim installed As New DateTime(2020, 1, 1)
+        For Each name In names
             File.Copy(Path.Combine(server.Served, name), Path.Combine(folder, name))
-            File.SetLastWriteTimeUtc(Path.Combine(folder, name), New DateTime(2020, 1, 1))
+            File.SetLastWriteTimeUtc(Path.Combine(folder, name), installed)
         Next
         Dim output = Run(folder)
         Assert.DoesNotContain("Downloading New Version", output)
-        Assert.Equal(New DateTime(2020, 1, 1), File.GetLastWriteTimeUtc(Path.Combine(folder, "BBSOxygen.exe")))
-        Assert.Equal(New DateTime(2020, 1, 1), File.GetLastWriteTimeUtc(Path.Combine(folder, "version.txt")))
+        For Each name In names
+            Assert.Equal(installed, File.GetLastWriteTimeUtc(Path.Combine(folder, name)))
+        Next
         Assert.Contains("BBSOxygen started in " + folder, output)
     End Sub
 
