@@ -71,7 +71,7 @@ Module Module1
         Try
             Dim rand As New Random()
             content_web_source = wc.DownloadString(web_version + "?" + rand.Next.ToString)
-            wc.OpenRead(web_source)
+            wc.OpenRead(web_source).Close()
             Dim bytes_total As Int64 = Convert.ToInt64(wc.ResponseHeaders("Content-Length"))
             http_size = bytes_total
 
@@ -120,7 +120,7 @@ Module Module1
         System.Threading.Thread.Sleep(1000)
 
 Goout:
-        Process.Start(System.AppDomain.CurrentDomain.BaseDirectory + "/" + file_utama)
+        If File.Exists(System.AppDomain.CurrentDomain.BaseDirectory + "/" + file_utama) Then Process.Start(System.AppDomain.CurrentDomain.BaseDirectory + "/" + file_utama)
 
     End Sub
 
