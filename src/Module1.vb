@@ -21,8 +21,7 @@ Module Module1
         End If
 
         Try
-            Dim gg = My.Computer.Network.Ping(web)
-            If gg = True Then
+            If My.Computer.Network.Ping(web) = True Then
 
             Else
                 Console.WriteLine("No Internet Connection")
