@@ -59,8 +59,7 @@ Module Module1
         Try
             content_current = File.ReadAllText(localver)
 
-            Dim a As New FileInfo(localfile)
-            local_size = a.Length
+            local_size = New FileInfo(localfile).Length
 
             Console.WriteLine("...")
         Catch ex As Exception
