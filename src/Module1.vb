@@ -53,7 +53,7 @@ Module Module1
         wc.CachePolicy = New Cache.RequestCachePolicy(Cache.RequestCacheLevel.NoCacheNoStore)
 
         Dim content_current As String = ""
-        Dim content_web_source As String = ""
+        Dim content_web_version As String = ""
         Dim local_size As String = "0"
         Dim http_size As String = "0"
         Try
@@ -68,7 +68,7 @@ Module Module1
 
         Try
             Dim rand As New Random()
-            content_web_source = wc.DownloadString(web_version + "?" + rand.Next.ToString)
+            content_web_version = wc.DownloadString(web_version + "?" + rand.Next.ToString)
             wc.OpenRead(web_source).Close()
             Dim bytes_total As Int64 = Convert.ToInt64(wc.ResponseHeaders("Content-Length"))
             http_size = bytes_total
@@ -79,7 +79,7 @@ Module Module1
             http_size = ".."
         End Try
         Try
-            If content_current <> content_web_source Or local_size <> http_size Then
+            If content_current <> content_web_version Or local_size <> http_size Then
                 Console.WriteLine("Downloading New Version")
                 Console.WriteLine("Please Wait.....")
 
